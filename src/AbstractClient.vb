@@ -42,7 +42,7 @@ Public Class AbstractClient
         End Set
     End Property
     Public Sub changeState(newState)
-
+        cstate = newState
     End Sub
 
     Public Sub New(serverip As String, serverport As Integer)

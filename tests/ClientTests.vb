@@ -63,4 +63,14 @@ Public Class ClientTests
             Assert.Equal(i.ToString, client.getAnswer(i.ToString)(0).ToString)
         Next
     End Sub
+
+    <Fact>
+    Public Sub ChangeStateSetsTheState()
+        Dim client As New AbstractClient("127.0.0.1", port)
+        Dim raised As ConnectionState = ConnectionState.Open
+        AddHandler client.connectionStatusChanged, Sub(state) raised = state
+        client.changeState(ConnectionState.Closed)
+        Assert.Equal(ConnectionState.Closed, raised)
+        Assert.Equal(ConnectionState.Closed, client.state)
+    End Sub
 End Class
