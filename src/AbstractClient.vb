@@ -7,8 +7,8 @@ Public Class AbstractClient
     Private streamr As StreamReader
     Private client As New TcpClient
     Private RSAKey As RSACrypt.Key
-    Private t1 As New Thread(AddressOf Listen1)
-    Private t2 As New Thread(AddressOf Listen2)
+    Private t1 As New Thread(AddressOf Listen1) With {.IsBackground = True}
+    Private t2 As New Thread(AddressOf Listen2) With {.IsBackground = True}
 
     Private orderlist(2048) As String
     Private resultlist(2048) As List(Of ServerAnswer)
@@ -86,7 +86,7 @@ Public Class AbstractClient
         garbageColl = True
         Do
             Application.DoEvents()
-        Loop Until done(nextID - 1) = True
+        Loop Until done(nextID - 1) = True And actID = nextID
         cstate = ConnectionState.Connecting
         actID = 0
         nextID = 0
@@ -105,6 +105,7 @@ Public Class AbstractClient
         rtn = nextID
         nextID += 1
         If rtn > 2040 Then
+            garbageColl = True
             Dim threadgc As New Thread(AddressOf doGarbage)
             threadgc.Start()
         End If
@@ -127,7 +128,7 @@ Public Class AbstractClient
         orderlist(tmpid) = order
         Do
             Application.DoEvents()
-        Loop Until Not resultlist(tmpid) Is Nothing
+        Loop Until Not resultlist(tmpid) Is Nothing Or Not client.Connected
         Dim rtn As List(Of ServerAnswer)
         rtn = resultlist(tmpid)
         done(tmpid) = True
@@ -155,7 +156,8 @@ Public Class AbstractClient
                     End If
                 End If
             Catch ex As Exception
-
+                cstate = ConnectionState.Broken
+                stream.Close()
             End Try
         Loop
     End Sub

@@ -21,4 +21,8 @@ Module Program
     Sub client_ServerErrorOccured() Handles client.ServerErrorOccured
         Console.WriteLine("Serverfehler")
     End Sub
+
+    Sub client_connectionStatusChanged(newState As ConnectionState) Handles client.connectionStatusChanged
+        If newState = ConnectionState.Broken Then End
+    End Sub
 End Module

@@ -59,9 +59,38 @@ Public Class ClientTests
     <Fact>
     Public Sub IdsStartAgainAfterTheyRunOut()
         Dim client As New AbstractClient("127.0.0.1", port)
-        For i As Integer = 0 To 2044
+        Dim sent As Integer = 0
+        AddHandler client.connectionStatusChanged, Sub(state) If state = ConnectionState.Executing Then sent += 1
+        For i As Integer = 0 To 2034
             Assert.Equal(i.ToString, client.getAnswer(i.ToString)(0).ToString)
         Next
+        For i As Integer = 2035 To 2044
+            client.sendData(i.ToString)
+        Next
+        Assert.Equal("letzter", client.getAnswer("letzter")(0).ToString)
+        Assert.Equal(2046, sent)
+    End Sub
+
+    <Fact>
+    Public Sub GetAnswerEndsWhenTheServerCloses()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim server As New Thread(
+            Sub()
+                Using peer As TcpClient = listener.AcceptTcpClient
+                    Dim streamr As New StreamReader(peer.GetStream, Encoding.Unicode)
+                    Dim streamw As New StreamWriter(peer.GetStream, Encoding.Unicode) With {.AutoFlush = True}
+                    Using rsa As New RSACryptoServiceProvider
+                        rsa.FromXmlString(streamr.ReadLine.Substring(11))
+                        streamw.WriteLine("~SessionKey " & Convert.ToBase64String(rsa.Encrypt(Encoding.Unicode.GetBytes("k"), True)))
+                    End Using
+                    streamr.ReadLine()
+                End Using
+            End Sub)
+        server.Start()
+        Dim client As New AbstractClient("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
+        Assert.Null(client.getAnswer("auftrag"))
+        Assert.Equal(ConnectionState.Broken, client.state)
     End Sub
 
     <Fact>
