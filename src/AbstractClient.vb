@@ -7,8 +7,8 @@ Public Class AbstractClient
     Private streamr As StreamReader
     Private client As New TcpClient
     Private RSAKey As RSACrypt.Key
-    Private t1 As New Thread(AddressOf Listen1) With {.IsBackground = True}
-    Private t2 As New Thread(AddressOf Listen2) With {.IsBackground = True}
+    Private sendThread As New Thread(AddressOf SendOrders) With {.IsBackground = True}
+    Private listenThread As New Thread(AddressOf Listen) With {.IsBackground = True}
 
     Private orderlist(2048) As String
     Private resultlist(2048) As List(Of ServerAnswer)
@@ -67,8 +67,8 @@ Public Class AbstractClient
                     End
                 Else
                     sessionKey = RSACrypt.RSA_ent(tmp.Substring(11).Trim, RSAKey.privat_key, 2048)
-                    t1.Start()
-                    t2.Start()
+                    sendThread.Start()
+                    listenThread.Start()
                 End If
             Else
                 cstate = ConnectionState.Broken
@@ -135,7 +135,7 @@ Public Class AbstractClient
         Return rtn
     End Function
 
-    Private Sub Listen2()
+    Private Sub Listen()
         Do Until client.Connected = False
             Try
                 Dim line As String = streamr.ReadLine
@@ -163,7 +163,7 @@ Public Class AbstractClient
     End Sub
     Dim collResults As New List(Of ServerAnswer)
     Dim resultsDone As Boolean = False
-    Private Sub Listen1()
+    Private Sub SendOrders()
         Do Until client.Connected = False
             Try
                 Do
