@@ -57,16 +57,16 @@ Public Class AbstractClient
                 streamw.WriteLine("~ClientKey " & RSAKey.public_key)
                 streamw.Flush()
 
-                Dim tmp As String = streamr.ReadLine
+                Dim reply As String = streamr.ReadLine
 
-                If Not tmp.StartsWith("~SessionKey") Then
+                If Not reply.StartsWith("~SessionKey") Then
                     RaiseEvent ServerInfoRecieved("\msgbox Server verweigert Schlüsselaustausch. Verbindung wird geschlossen.")
                     streamw.Close()
                     streamr.Close()
                     stream.Close()
                     End
                 Else
-                    sessionKey = RSACrypt.RSA_ent(tmp.Substring(11).Trim, RSAKey.privat_key, 2048)
+                    sessionKey = RSACrypt.RSA_ent(reply.Substring(11).Trim, RSAKey.privat_key, 2048)
                     sendThread.Start()
                     listenThread.Start()
                 End If
@@ -112,9 +112,9 @@ Public Class AbstractClient
         Return rtn
     End Function
     Public Sub sendData(order As String)
-        Dim tmpid As Integer = getID()
-        orderlist(tmpid) = order
-        done(tmpid) = True
+        Dim id As Integer = getID()
+        orderlist(id) = order
+        done(id) = True
     End Sub
     Public Sub sendDataC(order As String)
         sendData("~" + AESCrypt.Encrypt(256, order, sessionKey))
@@ -123,15 +123,15 @@ Public Class AbstractClient
         Return getAnswer("~" + AESCrypt.Encrypt(256, order, sessionKey))
     End Function
     Public Function getAnswer(order As String) As List(Of ServerAnswer)
-        Dim tmpid As Integer = getID()
-        done(tmpid) = False
-        orderlist(tmpid) = order
+        Dim id As Integer = getID()
+        done(id) = False
+        orderlist(id) = order
         Do
             Application.DoEvents()
-        Loop Until Not resultlist(tmpid) Is Nothing Or Not client.Connected
+        Loop Until Not resultlist(id) Is Nothing Or Not client.Connected
         Dim rtn As List(Of ServerAnswer)
-        rtn = resultlist(tmpid)
-        done(tmpid) = True
+        rtn = resultlist(id)
+        done(id) = True
         Return rtn
     End Function
 
