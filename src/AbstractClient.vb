@@ -208,22 +208,22 @@ Public Class ServerAnswer
         End Get
     End Property
 
-    Private v_txt As String
+    Private v_line As String
     Public ReadOnly Property dataString As String
         Get
-            Return v_txt.Substring(v_text.Length).Trim
+            Return v_line.Substring(v_text.Length).Trim
         End Get
     End Property
 
     Public Overrides Function ToString() As String
-        Return v_txt
+        Return v_line
     End Function
-    Public Sub New(txt As String)
-        v_txt = txt
-        v_text = txt.Split(" ")(0).Trim
+    Public Sub New(line As String)
+        v_line = line
+        v_text = line.Split(" ")(0).Trim
 
         v_data = New List(Of String)
-        For Each d As String In txt.Substring(v_text.Length).Trim.Split(";")
+        For Each d As String In line.Substring(v_text.Length).Trim.Split(";")
             v_data.Add(d.Trim)
         Next
     End Sub
